@@ -32,7 +32,7 @@ Public Class UpdateFormProgress
         Dim i As Integer
         For i = 1 To 100
             bgw.ReportProgress(i / 100, i.ToString + "/100")
-            Threading.Thread.Sleep(20)
+            Thread.Sleep(20)
         Next
     End Sub
 
@@ -72,7 +72,7 @@ Public Class UpdateFormProgress
             End If
 
             hidController.SET_RTC(Split(System.DateTime.Now.ToString("yy-M-d-H-m-s"), "-"), Now.DayOfWeek)
-            Threading.Thread.Sleep(500)
+            Thread.Sleep(500)
 
             '' Get Device Present
             If hidController.CheckIfPresentAndGetUSBDevicePath() = True Then
@@ -84,7 +84,7 @@ Public Class UpdateFormProgress
             '' Update Step 0
             If hidController.Update_0_EnterUPG_Mode(1) = True Then
                 bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
-                Threading.Thread.Sleep(500)
+                Thread.Sleep(500)
             Else
                 ErrorRecord = "UPG mode entering error."
                 Exit Sub
@@ -216,7 +216,7 @@ Public Class UpdateFormProgress
 
             '' MCU REBOOT
             While hidController.CheckIfPresentAndGetUSBDevicePath() = True
-                Threading.Thread.Sleep(20)
+                Thread.Sleep(20)
             End While
             Dim sw100 As New Stopwatch
             sw100.Restart()
@@ -231,7 +231,7 @@ Public Class UpdateFormProgress
                     Exit Sub
                 End If
 
-                Threading.Thread.Sleep(100)
+                Thread.Sleep(100)
             End While
             IsUpdateSuccess = True
         Catch ex As Exception
