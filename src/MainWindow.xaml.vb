@@ -118,8 +118,9 @@ Class MainWindow
 
                         ' When there is no server version, the built-in tool version is compared
                         ' with the device. Otherwise the server version is. Reports: 11 enables
-                        ' the update button, 12 disables it, 22 asks for an update, and 23 means
-                        ' the device is current.
+                        ' the update button, 12 disables it, 21 asks for a newer tool when the
+                        ' server's firmware is newer than this tool's, 22 asks for an update, and
+                        ' 23 means the device is current.
                         If FW_Server = 0 Then
                             If FW_Tool > FW_Local Then
                                 CheckDeviceWorker.ReportProgress(11)
@@ -129,7 +130,7 @@ Class MainWindow
                         Else
                             If FW_Server > FW_Local Then
                                 If FW_Server > FW_Tool Then
-                                    CheckDeviceWorker.ReportProgress(22)
+                                    CheckDeviceWorker.ReportProgress(21)
                                 Else
                                     CheckDeviceWorker.ReportProgress(22)
                                 End If
@@ -696,7 +697,7 @@ REpeatCat1:
                             Else
                                 desUnit.desc = historyFullList.Item(ii - 1).par(0).ToString + " -> " + historyFullList.Item(ii - 1).par(1).ToString
                                 Dim secondstr As String = ""
-                                If new_section.duration.Seconds <> 0 Then
+                                If _newSpan.Seconds <> 0 Then
                                     secondstr = _newSpan.Seconds & " sec(s)"
                                 End If
                                 desUnit.period = Math.Floor(_newSpan.TotalMinutes).ToString & " min(s) " & secondstr & " ( x " & historyFullList.Item(ii - 1).par(2).ToString + " )"
@@ -899,7 +900,7 @@ REpeatCat1:
                                     Case "Minutes"
                                         pointTimelabel.Add(Math.Round(CompleteNodeElapsedTime.TotalMinutes, 1).ToString.PadLeft(16, " "))
                                     Case "Hours / Minutes / Seconds"
-                                        pointTimelabel.Add((Math.Round(CompleteNodeElapsedTime.TotalHours).ToString + ":" + CompleteNodeElapsedTime.ToString("mm\:ss")).PadLeft(16, " "))
+                                        pointTimelabel.Add((Math.Floor(CompleteNodeElapsedTime.TotalHours).ToString + ":" + CompleteNodeElapsedTime.ToString("mm\:ss")).PadLeft(16, " "))
                                     Case "Date"
                                         If ii = SectionFullList.Count - 1 Then
                                             pointTimelabel.Add(RT_StartTime.Add(CompleteNodeElapsedTime).ToString("MMM dd,yyyy / HH:mm:ss", CultureInfo.InvariantCulture).PadLeft(16, " "))
@@ -972,15 +973,15 @@ REpeatCat1:
     End Sub
 
     ''' <summary>
-    ''' A partial minute counts as an extra minute: 61 s gives 2 and 120 s gives 2. Only the seconds
-    ''' component is checked, and CInt rounds to nearest rather than truncating.
+    ''' A partial minute counts as an extra minute: 61 s and 100 s give 2, and 120 s gives 2. Only
+    ''' the seconds component is checked.
     ''' </summary>
     Private Function TimeSpanConvertToMinutes(ts As TimeSpan)
         Dim rst As Integer = 0
         If ts.Seconds = 0 Then
             rst = CInt(ts.TotalMinutes)
         Else
-            rst = CInt(ts.TotalMinutes + 1)
+            rst = CInt(Math.Floor(ts.TotalMinutes) + 1)
         End If
         Return rst
     End Function
