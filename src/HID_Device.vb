@@ -254,9 +254,9 @@ Public Class HID_Device
                             HardwareKeywordFound = HardwareID_String.Contains(SearchString)
                             ' If the device matches the keyword then it's the one wanted, so get it's device path.
                             If (HardwareKeywordFound) Then
-                                ' The cbSize set here is replaced by 6 before use. The next call
-                                ' passes no buffer and only reports RequiredSize, so its failure
-                                ' result is ignored.
+                                ' The cbSize set here is replaced by 6, or by 8 in a 64-bit
+                                ' process, before use. The next call passes no buffer and only
+                                ' reports RequiredSize, so its failure result is ignored.
                                 detailedInterfaceData.cbSize = CType(Marshal.SizeOf(detailedInterfaceData), UInt32)
 
                                 'get length needed to read for 2nd GetinterfaceDetails
@@ -272,7 +272,7 @@ Public Class HID_Device
                                 idd = Marshal.AllocHGlobal(CType(RequiredSize, IntPtr))
 
                                 'Check your machine - cbSize may be 5 AKA 4 + sizeof(TCHAR).You may need to hardcode it to 6 for WinXP machines, or 8 for x64. Regardless of OS, (char *) pointers are aligned on 4-byte boundaries in x32 apps and 8-byte boundaries in x64 apps, so cbSize might need to be 6 or 8, even in WinXP.
-                                detailedInterfaceData.cbSize = 6
+                                detailedInterfaceData.cbSize = If(IntPtr.Size = 8, 8, 6)
 
                                 ' Copy the detailedInterfaceData structure to unmanaged memory.( Includes the DevicePath)
                                 Marshal.StructureToPtr(detailedInterfaceData, idd, False)
@@ -281,7 +281,7 @@ Public Class HID_Device
                                 If (SetupDiGetDeviceInterfaceDetail(DeviceInfoSet, DeviceInterfaceData, idd, RequiredSize, IntPtr.Zero, IntPtr.Zero)) Then
 
                                     'Need to increment by 4 (size of a handle), skipping the casting to various string formats now.
-                                    Dim pDevicePath As IntPtr = CType(idd.ToInt32 + 4, IntPtr)
+                                    Dim pDevicePath As IntPtr = IntPtr.Add(idd, 4)
                                     'Now convert the buffer into a settable string we can use.
                                     DevicePath = Marshal.PtrToStringUni(pDevicePath)
 
@@ -1118,16 +1118,17 @@ Public Class HID_Device
                             ' Bytes 42..47 are year, month, day, hour, minute and second, built
                             ' into month/day/year text with the century fixed as 20. Example: 24,
                             ' 5, 17, 9, 30, 0 gives "05/17/2024 09:30:00". Date.Parse reads this
-                            ' text with the current culture's date order. Bytes that make no valid
-                            ' date throw and land in the Catch below.
+                            ' text month first under the invariant culture, whatever the system's
+                            ' culture. Bytes that make no valid date throw and land in the Catch
+                            ' below.
                             Dim starTimeStr As String = INBuffer(index + 1).ToString.PadLeft(2, "0"c) + "/" + INBuffer(index + 2).ToString.PadLeft(2, "0"c) + "/" +
                                         "20" + INBuffer(index + 0).ToString.PadLeft(2, "0"c) + " " + INBuffer(index + 3).ToString.PadLeft(2, "0"c) + ":" +
                                         INBuffer(index + 4).ToString.PadLeft(2, "0"c) + ":" + INBuffer(index + 5).ToString.PadLeft(2, "0"c)
-                            info.startTime = Date.Parse(starTimeStr)
+                            info.startTime = Date.Parse(starTimeStr, Globalization.CultureInfo.InvariantCulture)
                             Dim endTimeStr As String = INBuffer(index + 7).ToString.PadLeft(2, "0"c) + "/" + INBuffer(index + 8).ToString.PadLeft(2, "0"c) + "/" +
                                         "20" + INBuffer(index + 6).ToString.PadLeft(2, "0"c) + " " + INBuffer(index + 9).ToString.PadLeft(2, "0"c) + ":" +
                                         INBuffer(index + 10).ToString.PadLeft(2, "0"c) + ":" + INBuffer(index + 11).ToString.PadLeft(2, "0"c)
-                            info.endTime = Date.Parse(endTimeStr)
+                            info.endTime = Date.Parse(endTimeStr, Globalization.CultureInfo.InvariantCulture)
                             ' This is four bytes at 54..57, low byte first. Example: 0x10, 0x27,
                             ' 0, 0 gives 16 + 39 * 256 = 10000.
                             info.totalMinutes = INBuffer(index + 12) + INBuffer(index + 13) * 256.0 + INBuffer(index + 14) * 65536.0 + INBuffer(index + 15) * 16777216.0

@@ -87,8 +87,8 @@ Class MainWindow
     ''' thread can use hidController without the worker opening the device at the same time.
     ''' </summary>
     Private Sub CheckDeviceWorker_DoWork(sender As Object, e As DoWorkEventArgs)
-        Try
-            While Not formCloseFlag
+        While Not formCloseFlag
+            Try
                 If clickLoadOnce = False AndAlso clickUpdateOnce = False Then
                     checkDeviceThreadPause = False
                     If hidController.CheckIfPresentAndGetUSBDevicePath Then
@@ -101,10 +101,11 @@ Class MainWindow
                         local_FW_Version = hidController.READ_FW_VERSION(0)
                         ' Only versions whose first character is 0 to 3 are parsed. The dots are
                         ' removed and one is put back after the first digit, so "1.2" becomes 1.2
-                        ' and "1.2.3" becomes 1.23. Any other version leaves FW_Local at 0, so
+                        ' and "1.2.3" becomes 1.23, under the invariant culture whatever the
+                        ' system's decimal separator. Any other version leaves FW_Local at 0, so
                         ' every tool version compares as newer.
                         If local_FW_Version.StartsWith("0") OrElse local_FW_Version.StartsWith("1") OrElse local_FW_Version.StartsWith("2") OrElse local_FW_Version.StartsWith("3") Then
-                            FW_Local = Convert.ToDouble(local_FW_Version.Replace(".", "").Insert(1, "."))
+                            FW_Local = Convert.ToDouble(local_FW_Version.Replace(".", "").Insert(1, "."), CultureInfo.InvariantCulture)
                         End If
                         GetOnlineVersion()
 
@@ -156,11 +157,11 @@ Class MainWindow
                     checkDeviceThreadPause = True
                     CheckDeviceWorker.ReportProgress(5)
                 End If
-                Thread.Sleep(100)
-            End While
-        Catch ex As Exception
+            Catch ex As Exception
 
-        End Try
+            End Try
+            Thread.Sleep(100)
+        End While
     End Sub
 
     Private Sub CheckDeviceWorker_ProgressChanged(sender As Object, e As ProgressChangedEventArgs)
@@ -273,6 +274,7 @@ Class MainWindow
                 Dim readStream As New StreamReader(myWebStream)
 
                 Dim allData As String = readStream.ReadToEnd
+                myWebResponse.Close()
 
                 allData = allData.Replace("""", "")
                 Dim splitdata() As String = allData.Split(":")
@@ -280,7 +282,7 @@ Class MainWindow
                 online_FW_Version = "1.2"
                 online_FW_Time = "2022-05-11"
                 FW_ServerDate = Convert.ToDateTime(online_FW_Time)
-                FW_Server = Convert.ToDouble(online_FW_Version)
+                FW_Server = Convert.ToDouble(online_FW_Version, CultureInfo.InvariantCulture)
 
             Else
                 online_FW_Version = "---"
@@ -348,6 +350,7 @@ Class MainWindow
         ' Clearing the items raises SelectionChanged with no added items, and the handler ignores
         ' that.
         HST_NameList.Items.Clear()
+        timeformatcounter = 0
 
         LoadHistoryInfo()
         If successReadHistoryList = True Then
@@ -423,7 +426,7 @@ Class MainWindow
             End If
 
             ' The total is read even when the device was not found. An exception is reported, and
-            ' successReadHistoryList keeps its previous value.
+            ' counts as a failed read.
             totalNumber = hidController.ReadHistory_TotalNumber(0)
 
             ' A device with no histories counts as a failed read, and the caller shows the warning
@@ -446,6 +449,7 @@ Class MainWindow
             End If
 
         Catch ex As Exception
+            successReadHistoryList = False
             MessageBox.Show("Oops!", "Error", MessageBoxButton.OK, MessageBoxImage.Exclamation)
         End Try
     End Sub
@@ -474,21 +478,20 @@ Class MainWindow
     Sub LoadProgramDetails()
         ' A history is matched to its program by name, so the two must share the same name.
         Dim selectedpgname As String = HST_NameList.SelectedValue.ToString()
+        ' If no name matches, no steps are read and programFullList stays empty.
+        Dim totalstep_num As Integer = 0
 
         'Search PID
         For ii As Integer = 0 To programInfoList.Count - 1
             If programInfoList.Item(ii).name = selectedpgname Then
                 target_pid = programInfoList.Item(ii).pid
+                totalstep_num = programInfoList.Item(ii).stepNumber
                 Exit For
             End If
         Next
 
         programFullList.Clear()
 
-        ' The lookup assumes a program's pid equals its 1-based position in programInfoList, which
-        ' is filled from ReadProgram_Info(1..N). If no name matches, target_pid keeps its earlier
-        ' value.
-        Dim totalstep_num As Integer = programInfoList.Item(target_pid - 1).stepNumber
         Dim pg_step_info As PG_STEP
 
         For jj As Integer = 1 To totalstep_num
@@ -515,6 +518,7 @@ Class MainWindow
 
             historyFullList.Clear()
             SectionFullList.Clear()
+            SectionInfoList.Clear()
 
             Dim sectioncount As Integer = 0
             Dim startTime As DateTime = Nothing
@@ -556,8 +560,6 @@ Class MainWindow
                 Next
 
                 '-------------Print section---------------
-                SectionInfoList.Clear()
-
                 Full_GoTo_Seciton.Clear()
                 ActualElapsedTime = TimeSpan.Zero
                 Dim desUnit As HST_Description = New HST_Description With {.desc = "", .period = ""}

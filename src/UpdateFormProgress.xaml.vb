@@ -64,7 +64,7 @@ Public Class UpdateFormProgress
             End If
             ''</new firmware size check>
 
-            totaltick = totalPacketNum_FW + totalPacketNum_PICTURE + modPacketNum_FW + modPacketNum_PICTURE
+            totaltick = totalPacketNum_FW + totalPacketNum_PICTURE
             currenttick = 0
 
             If hidController.CheckIfPresentAndGetUSBDevicePath() = True Then
@@ -79,6 +79,7 @@ Public Class UpdateFormProgress
                 hidController.OpenDevice()
             Else
                 ErrorRecord = "Device open error."
+                Exit Sub
             End If
 
             '' Update Step 0
@@ -118,7 +119,7 @@ Public Class UpdateFormProgress
                     remainBytesNum = remainBytesNum - BLOCK_SIZE
                 ElseIf remainBytesNum = modPacketNum_PICTURE Then
                     System.Array.Copy(BinaryDataPICTURE, (seqNo * BLOCK_SIZE), dataBLOCKarray, 0, modPacketNum_PICTURE)
-                    For i = 1 To (BLOCK_SIZE - modPacketNum_PICTURE - 1)
+                    For i = 0 To (BLOCK_SIZE - modPacketNum_PICTURE - 1)
                         dataBLOCKarray(modPacketNum_PICTURE + i) = &HFF
                     Next
                 End If
@@ -174,7 +175,7 @@ Public Class UpdateFormProgress
                     System.Array.Copy(BinaryDataFW, StartAddress + seqNo * BLOCK_SIZE, dataBLOCKarray2, 0, BLOCK_SIZE)
                 ElseIf remainBytesNum = modPacketNum_FW Then
                     System.Array.Copy(BinaryDataFW, StartAddress + seqNo * BLOCK_SIZE, dataBLOCKarray2, 0, modPacketNum_FW)
-                    For i = 1 To (FW_BLOCK_SIZE - modPacketNum_FW - 1)
+                    For i = 0 To (FW_BLOCK_SIZE - modPacketNum_FW - 1)
                         dataBLOCKarray2(modPacketNum_FW + i) = &HFF
                     Next
                 End If
@@ -215,10 +216,15 @@ Public Class UpdateFormProgress
             End If
 
             '' MCU REBOOT
+            Dim sw100 As New Stopwatch
+            sw100.Restart()
             While hidController.CheckIfPresentAndGetUSBDevicePath() = True
+                If sw100.ElapsedMilliseconds >= 10000 Then
+                    ErrorRecord = "Firmware update is ok, but fail to reboot."
+                    Exit Sub
+                End If
                 Thread.Sleep(20)
             End While
-            Dim sw100 As New Stopwatch
             sw100.Restart()
             While True
                 If sw100.ElapsedMilliseconds < 10000 Then
