@@ -548,16 +548,14 @@ Public Class HID_Device
         Dim Writed_Count As UInteger = 0
         Dim Readed_Count As UInteger = 0
 
-        ' &HEF is Command.ENTER_UPGRADE_MODE. This request always addresses controller 0 and sends
-        ' mode as one byte.
-        Dim cmd As Integer = &HEF
+        ' This request always addresses controller 0 and sends mode as one byte.
         Dim NoError As Boolean = False
         OUTBuffer(0) = &H0            'report Number
         OUTBuffer(1) = &HA9           'start code
         OUTBuffer(2) = &H5            'byte number
         OUTBuffer(3) = &H0            'id, controller
         OUTBuffer(4) = &H0            ' 0 report package
-        OUTBuffer(5) = cmd
+        OUTBuffer(5) = Command.ENTER_UPGRADE_MODE
         OUTBuffer(6) = mode
         OUTBuffer(7) = GetCheckSum(OUTBuffer, OUTBuffer(2))
         OUTBuffer(8) = &H5C '\ 
@@ -567,7 +565,7 @@ Public Class HID_Device
         WriteFile(WriteHandleToUSBDevice, OUTBuffer, 65, Writed_Count, IntPtr.Zero)
         INBuffer(0) = &H0    'must be zero
         If ReadFileManagedBuffer(ReadHandleToUSBDevice, INBuffer, 65, Readed_Count, IntPtr.Zero) = True Then
-            If INBuffer(1) = &HA9 AndAlso INBuffer(5) = cmd AndAlso INBuffer(INBuffer(2) + 3) = &H5C Then
+            If INBuffer(1) = &HA9 AndAlso INBuffer(5) = Command.ENTER_UPGRADE_MODE AndAlso INBuffer(INBuffer(2) + 3) = &H5C Then
                 If INBuffer(3) = 0 Then
                     NoError = True
                 End If
@@ -938,7 +936,6 @@ Public Class HID_Device
         'From Function in WINMCS.cpp 
         'Len of TYPE1200 =242+3=245, idx = 0->244 
         ' start = 3, end = idx = 244 
-        Dim CRCOK As Boolean = False
         Dim fTmp As Boolean
         Dim fC15 As Boolean
         Dim shCrc16 As Int32 = 0
@@ -977,13 +974,11 @@ Public Class HID_Device
                 Case "PICTURE"
                     CRC_PICTURE_byPC = Convert.ToString(shCrc16, 16).PadLeft(4, "0"c)
             End Select
-            CRCOK = True
-            Return CRCOK
+            Return True
         Catch ex As Exception
             ' A Nothing DataBuf or a negative start ends here with False, and the stored CRC
             ' strings are left unchanged.
-            CRCOK = False
-            Return CRCOK
+            Return False
         End Try
     End Function
 
