@@ -141,7 +141,7 @@ Module Global_Variable
     Public target_pid As Integer = 0
     Public CompleteNodeElapsedTime As TimeSpan
     Public CompleteNodeElapsedTimeInt As Integer
-    Public Full_GoTo_Seciton As New List(Of PointInfo)
+    Public Full_GoTo_Section As New List(Of PointInfo)
     Public hiddenCount As Integer = 0
     Public StateColorPurple = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromArgb(255, 61, 39, 138))
     Public StateColorRed = Windows.Media.Brushes.Red

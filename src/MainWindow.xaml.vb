@@ -344,9 +344,6 @@ Class MainWindow
             Thread.Sleep(5)
         End While
 
-        Dim ii As Integer = 1
-        Dim jj As Integer = 1
-
         ' Clearing the items raises SelectionChanged with no added items, and the handler ignores
         ' that.
         HST_NameList.Items.Clear()
@@ -560,7 +557,7 @@ Class MainWindow
                 Next
 
                 '-------------Print section---------------
-                Full_GoTo_Seciton.Clear()
+                Full_GoTo_Section.Clear()
                 ActualElapsedTime = TimeSpan.Zero
                 Dim desUnit As HST_Description = New HST_Description With {.desc = "", .period = ""}
 
@@ -569,9 +566,9 @@ Class MainWindow
                     ' The duration is reset for every note, so the += below adds only this note's
                     ' own time.
                     new_section.duration = TimeSpan.Zero
-                    Dim time_ms As Long = 0
-                    Dim line_intensity As Integer = 0
-                    Dim line_count As Integer = 0
+                    Dim time_sec As Long = 0
+                    Dim goto_startStep As Integer = 0
+                    Dim goto_endStep As Integer = 0
 
                     Dim gotoString As String = ""
 
@@ -581,10 +578,10 @@ Class MainWindow
                             ' and TimeSpan.FromSeconds reads it as seconds. For example, par(3)=16
                             ' and par(4)=14 give 16 + 14*256 = 3600, which is one hour. The ^
                             ' operator makes the sum a Double, which is then converted to Long.
-                            time_ms = historyFullList.Item(ii - 1).par(3) + historyFullList.Item(ii - 1).par(4) * 256 + historyFullList.Item(ii - 1).par(5) * 256 ^ 2 + historyFullList.Item(ii - 1).par(6) * 256 ^ 3
-                            ActualElapsedTime = ActualElapsedTime + TimeSpan.FromSeconds(time_ms)
+                            time_sec = historyFullList.Item(ii - 1).par(3) + historyFullList.Item(ii - 1).par(4) * 256 + historyFullList.Item(ii - 1).par(5) * 256 ^ 2 + historyFullList.Item(ii - 1).par(6) * 256 ^ 3
+                            ActualElapsedTime = ActualElapsedTime + TimeSpan.FromSeconds(time_sec)
 
-                            new_section.duration += TimeSpan.FromSeconds(time_ms)
+                            new_section.duration += TimeSpan.FromSeconds(time_sec)
                             new_section.intensity = historyFullList.Item(ii - 1).par(0)
 
                             new_section.DateTime_start = CurrentTimePoint
@@ -614,86 +611,86 @@ Class MainWindow
                             Dim time_min As Integer = 0
                             ' Go To events keep their four duration bytes in par(7) to par(10),
                             ' little-endian, in seconds like the other events.
-                            time_ms = historyFullList.Item(ii - 1).par(7) + historyFullList.Item(ii - 1).par(8) * 256 + historyFullList.Item(ii - 1).par(9) * 256 ^ 2 + historyFullList.Item(ii - 1).par(10) * 256 ^ 3
+                            time_sec = historyFullList.Item(ii - 1).par(7) + historyFullList.Item(ii - 1).par(8) * 256 + historyFullList.Item(ii - 1).par(9) * 256 ^ 2 + historyFullList.Item(ii - 1).par(10) * 256 ^ 3
 
-                            Dim _newSpan As TimeSpan = TimeSpan.FromSeconds(time_ms)
+                            Dim _newSpan As TimeSpan = TimeSpan.FromSeconds(time_sec)
 
-                            ActualElapsedTime = ActualElapsedTime + TimeSpan.FromSeconds(time_ms)
-                            Dim revertTempSpan As TimeSpan = TimeSpan.FromSeconds(time_ms)
-                            line_intensity = historyFullList.Item(ii - 1).par(0)
-                            line_count = historyFullList.Item(ii - 1).par(1)
+                            ActualElapsedTime = ActualElapsedTime + TimeSpan.FromSeconds(time_sec)
+                            Dim remainGoToSpan As TimeSpan = TimeSpan.FromSeconds(time_sec)
+                            goto_startStep = historyFullList.Item(ii - 1).par(0)
+                            goto_endStep = historyFullList.Item(ii - 1).par(1)
 
                             ' The queue is built only when it is empty. It expands program steps
                             ' par(0) through par(1) (1-based step numbers), repeated par(2) times.
                             ' Each step lasts step.par(1) + step.par(2)*256 minutes, so 30 and 1
                             ' give 286 minutes. Steps left over carry into the next Go To event,
                             ' which resumes where this one stopped.
-                            If Full_GoTo_Seciton.Count = 0 Then
+                            If Full_GoTo_Section.Count = 0 Then
                                 For cc = 1 To historyFullList.Item(ii - 1).par(2)
-                                    For jjj = line_intensity To line_count
+                                    For jjj = goto_startStep To goto_endStep
                                         Dim newinsert As PointInfo = New PointInfo(0, TimeSpan.Zero) With {
                                             .intensity = programFullList.Item(jjj - 1).par(0),
                                             .duration = TimeSpan.FromMinutes(programFullList.Item(jjj - 1).par(1) + programFullList.Item(jjj - 1).par(2) * 256)
                                             }
 
-                                        Full_GoTo_Seciton.Add(newinsert)
+                                        Full_GoTo_Section.Add(newinsert)
                                     Next
                                 Next
 
                             End If
 
-' This loop hands out the remaining Go To time, held in revertTempSpan, across the queued program
+' This loop hands out the remaining Go To time, held in remainGoToSpan, across the queued program
 ' steps. Case order matters, because Select Case takes the first match. An exact one-second
 ' remainder is dropped without adding a section. A shorter remainder emits a partial section. A
 ' longer one emits the whole head step and loops. An equal one emits the head step and stops. If
 ' the queue runs out while time remains, Item(0) throws and the outer Try reports it.
-REpeatCat1:
-                            Select Case revertTempSpan
+NextGoToStep:
+                            Select Case remainGoToSpan
                                 Case TimeSpan.FromSeconds(1)
-                                    revertTempSpan = TimeSpan.Zero
-                                Case Is < Full_GoTo_Seciton.Item(0).duration
-                                    new_section.duration = revertTempSpan
-                                    new_section.intensity = Full_GoTo_Seciton.Item(0).intensity
+                                    remainGoToSpan = TimeSpan.Zero
+                                Case Is < Full_GoTo_Section.Item(0).duration
+                                    new_section.duration = remainGoToSpan
+                                    new_section.intensity = Full_GoTo_Section.Item(0).intensity
                                     new_section.DateTime_start = CurrentTimePoint
 
                                     new_section.DateTime_end = new_section.DateTime_start.Add(new_section.duration)
                                     SectionFullList.Add(new_section)
-                                    HOLD_INT = Full_GoTo_Seciton.Item(0).intensity
+                                    HOLD_INT = Full_GoTo_Section.Item(0).intensity
 
                                     ' Inserting the remainder at index 1 and then removing index 0
                                     ' replaces the head while keeping queue order. With a
                                     ' 30-minute head and 10 minutes remaining, a 10-minute section
                                     ' is emitted and the head becomes 20 minutes.
-                                    Dim newreduction As PointInfo = New PointInfo With {.intensity = Full_GoTo_Seciton.Item(0).intensity, .duration = Full_GoTo_Seciton.Item(0).duration - revertTempSpan}
-                                    Full_GoTo_Seciton.Insert(1, newreduction)
+                                    Dim newreduction As PointInfo = New PointInfo With {.intensity = Full_GoTo_Section.Item(0).intensity, .duration = Full_GoTo_Section.Item(0).duration - remainGoToSpan}
+                                    Full_GoTo_Section.Insert(1, newreduction)
 
-                                    Full_GoTo_Seciton.RemoveAt(0)
-                                Case Is > Full_GoTo_Seciton.Item(0).duration
-                                    new_section.duration = Full_GoTo_Seciton.Item(0).duration
-                                    new_section.intensity = Full_GoTo_Seciton.Item(0).intensity
+                                    Full_GoTo_Section.RemoveAt(0)
+                                Case Is > Full_GoTo_Section.Item(0).duration
+                                    new_section.duration = Full_GoTo_Section.Item(0).duration
+                                    new_section.intensity = Full_GoTo_Section.Item(0).intensity
                                     new_section.DateTime_start = CurrentTimePoint
                                     new_section.DateTime_end = new_section.DateTime_start.Add(new_section.duration)
                                     SectionFullList.Add(new_section)
                                     ' Each pass consumes the whole head step. With 50 minutes
                                     ' remaining and a 30-minute head, a 30-minute section is added
                                     ' and 20 minutes go round again.
-                                    revertTempSpan = revertTempSpan.Subtract(Full_GoTo_Seciton.Item(0).duration)
-                                    HOLD_INT = Full_GoTo_Seciton.Item(0).intensity
-                                    Full_GoTo_Seciton.RemoveAt(0)
-                                    GoTo REpeatCat1
+                                    remainGoToSpan = remainGoToSpan.Subtract(Full_GoTo_Section.Item(0).duration)
+                                    HOLD_INT = Full_GoTo_Section.Item(0).intensity
+                                    Full_GoTo_Section.RemoveAt(0)
+                                    GoTo NextGoToStep
 
-                                Case Is = Full_GoTo_Seciton.Item(0).duration
-                                    new_section.duration = Full_GoTo_Seciton.Item(0).duration
-                                    new_section.intensity = Full_GoTo_Seciton.Item(0).intensity
+                                Case Is = Full_GoTo_Section.Item(0).duration
+                                    new_section.duration = Full_GoTo_Section.Item(0).duration
+                                    new_section.intensity = Full_GoTo_Section.Item(0).intensity
                                     new_section.DateTime_start = CurrentTimePoint
                                     new_section.DateTime_end = new_section.DateTime_start.Add(new_section.duration)
                                     SectionFullList.Add(new_section)
-                                    HOLD_INT = Full_GoTo_Seciton.Item(0).intensity
-                                    Full_GoTo_Seciton.RemoveAt(0)
+                                    HOLD_INT = Full_GoTo_Section.Item(0).intensity
+                                    Full_GoTo_Section.RemoveAt(0)
                             End Select
 
                             If flagDateFormat Then
-                                endTime = startTime.AddSeconds(time_ms)
+                                endTime = startTime.AddSeconds(time_sec)
                                 desUnit.period = startTime.ToString("HH:mm:ss") & "-" & endTime.ToString("HH:mm:ss") & "(x" & historyFullList.Item(ii - 1).par(2).ToString & ")"
                                 startTime = endTime
                             Else
@@ -708,9 +705,9 @@ REpeatCat1:
                         Case 3 '-hold
                             ' Hold and Pause keep their duration bytes in par(2) to par(5), two
                             ' places earlier than Intensity events.
-                            time_ms = historyFullList.Item(ii - 1).par(2) + historyFullList.Item(ii - 1).par(3) * 256 + historyFullList.Item(ii - 1).par(4) * 256 ^ 2 + historyFullList.Item(ii - 1).par(5) * 256 ^ 3
-                            ActualElapsedTime = ActualElapsedTime + TimeSpan.FromSeconds(time_ms)
-                            new_section.duration += TimeSpan.FromSeconds(time_ms)
+                            time_sec = historyFullList.Item(ii - 1).par(2) + historyFullList.Item(ii - 1).par(3) * 256 + historyFullList.Item(ii - 1).par(4) * 256 ^ 2 + historyFullList.Item(ii - 1).par(5) * 256 ^ 3
+                            ActualElapsedTime = ActualElapsedTime + TimeSpan.FromSeconds(time_sec)
+                            new_section.duration += TimeSpan.FromSeconds(time_sec)
                             ' A Hold reuses the last intensity set by an Intensity or Go To event.
                             ' It is 0 if none came first in this run.
                             new_section.intensity = HOLD_INT
@@ -734,9 +731,9 @@ REpeatCat1:
                             End If
 
                         Case 4 '-Pause
-                            time_ms = historyFullList.Item(ii - 1).par(2) + historyFullList.Item(ii - 1).par(3) * 256 + historyFullList.Item(ii - 1).par(4) * 256 ^ 2 + historyFullList.Item(ii - 1).par(5) * 256 ^ 3
-                            ActualElapsedTime = ActualElapsedTime + TimeSpan.FromSeconds(time_ms)
-                            new_section.duration += TimeSpan.FromSeconds(time_ms)
+                            time_sec = historyFullList.Item(ii - 1).par(2) + historyFullList.Item(ii - 1).par(3) * 256 + historyFullList.Item(ii - 1).par(4) * 256 ^ 2 + historyFullList.Item(ii - 1).par(5) * 256 ^ 3
+                            ActualElapsedTime = ActualElapsedTime + TimeSpan.FromSeconds(time_sec)
+                            new_section.duration += TimeSpan.FromSeconds(time_sec)
                             ' A Pause is plotted and exported at 0% intensity.
                             new_section.intensity = 0
 
@@ -782,13 +779,13 @@ REpeatCat1:
                     End Select
 
                     sectioncount += 1
-                    ' line_intensity is reset to 0 for each note and is set only by Go To events.
+                    ' goto_startStep is reset to 0 for each note and is set only by Go To events.
                     ' A row therefore gets the "Go To a->b" label only when that event's par(0) is
                     ' non-zero.
-                    If line_intensity = 0 Then
+                    If goto_startStep = 0 Then
                         SectionInfoList.Add(New DataGridItem(sectioncount.ToString, desUnit.desc.Insert(0, "  "), desUnit.period.Insert(0, "  ")))
                     Else
-                        gotoString = "Go To " + line_intensity.ToString + "->" + line_count.ToString
+                        gotoString = "Go To " + goto_startStep.ToString + "->" + goto_endStep.ToString
                         SectionInfoList.Add(New DataGridItem(sectioncount.ToString, gotoString.Insert(0, "  "), desUnit.period.Insert(0, "  ")))
                     End If
 
@@ -1035,15 +1032,14 @@ REpeatCat1:
             Exit Sub
         End If
 
-        Dim split_Diameter As String = Nothing
-        Select Case DiameterBox.Text
+        Dim split_Delimiter As String = Nothing
+        Select Case DelimiterBox.Text
             Case "Comma"
-                split_Diameter = ","
+                split_Delimiter = ","
             Case "Tab"
-                split_Diameter = vbTab
+                split_Delimiter = vbTab
         End Select
 
-        Dim i = 0
         Dim output_TimeFormat As String = HST_TimeFormat.Text
         Dim output_IntensityTitle As String = "Intensity(%)"
         Dim output_TimeTitle As String = "Duration(" + output_TimeFormat + ")"
@@ -1090,7 +1086,7 @@ REpeatCat1:
         Dim builder As New StringBuilder()
         For index As Integer = 0 To PointOutputList.Count - 1
             ' Each line is the marker, then the separator, then the intensity, with no header row.
-            builder.AppendLine(PointOutputList(index).marker + split_Diameter & PointOutputList(index).intensity)
+            builder.AppendLine(PointOutputList(index).marker + split_Delimiter & PointOutputList(index).intensity)
         Next
 
         ' WriteAllText replaces any existing file at the chosen path.
