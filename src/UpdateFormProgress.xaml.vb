@@ -84,7 +84,7 @@ Public Class UpdateFormProgress
 
             '' Update Step 0
             If hidController.Update_0_EnterUPG_Mode(1) = True Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
                 Thread.Sleep(500)
             Else
                 ErrorRecord = "UPG mode entering error."
@@ -94,7 +94,7 @@ Public Class UpdateFormProgress
 
             '' Update Step 1
             If hidController.Update_PICTURE_1_ERASE(0) = True Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
             Else
                 ErrorRecord = "Picture flash erase error."
                 Exit Sub
@@ -102,7 +102,7 @@ Public Class UpdateFormProgress
 
             '' Update Step 2
             If (hidController.Update_PICTURE_2_WRITE_PICTURE_INFO(0, BinaryDataPICTURE.Length, tempPICTURE_Name)) Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
             Else
                 ErrorRecord = "Picture info write error."
                 Exit Sub
@@ -111,22 +111,22 @@ Public Class UpdateFormProgress
             '' Update Step 3
             remainBytesNum = BinaryDataPICTURE.Length
             BLOCK_SIZE = PICTURE_BLOCK_SIZE
-            Dim dataBLOCKarray(BLOCK_SIZE - 1) As Byte
+            Dim dataBLOCKarray_PICTURE(BLOCK_SIZE - 1) As Byte
 
             For seqNo = 0 To totalPacketNum_PICTURE - 1
                 If remainBytesNum >= BLOCK_SIZE Then
-                    System.Array.Copy(BinaryDataPICTURE, (seqNo * BLOCK_SIZE), dataBLOCKarray, 0, BLOCK_SIZE)
+                    System.Array.Copy(BinaryDataPICTURE, (seqNo * BLOCK_SIZE), dataBLOCKarray_PICTURE, 0, BLOCK_SIZE)
                     remainBytesNum = remainBytesNum - BLOCK_SIZE
                 ElseIf remainBytesNum = modPacketNum_PICTURE Then
-                    System.Array.Copy(BinaryDataPICTURE, (seqNo * BLOCK_SIZE), dataBLOCKarray, 0, modPacketNum_PICTURE)
+                    System.Array.Copy(BinaryDataPICTURE, (seqNo * BLOCK_SIZE), dataBLOCKarray_PICTURE, 0, modPacketNum_PICTURE)
                     For i = 0 To (BLOCK_SIZE - modPacketNum_PICTURE - 1)
-                        dataBLOCKarray(modPacketNum_PICTURE + i) = &HFF
+                        dataBLOCKarray_PICTURE(modPacketNum_PICTURE + i) = &HFF
                     Next
                 End If
 
-                If hidController.Update_PICTURE_3_PROGRAM_PICTURE(0, seqNo, dataBLOCKarray) = True Then
+                If hidController.Update_PICTURE_3_PROGRAM_PICTURE(0, seqNo, dataBLOCKarray_PICTURE) = True Then
                     currenttick += 1
-                    bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                    bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
                 Else
                     ErrorRecord = "Picture block program error : " + CStr(seqNo)
                     Exit Sub
@@ -134,7 +134,7 @@ Public Class UpdateFormProgress
             Next
             '' Update Step 4
             If hidController.Update_PICTURE_4_GET_PICTURE_CRC(0) = True Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
             Else
                 ErrorRecord = "Picture read CRC error."
                 Exit Sub
@@ -142,7 +142,7 @@ Public Class UpdateFormProgress
             hidController.GetCRC16(BinaryDataPICTURE, 0, "PICTURE")
             ''Update Step 5-- Send and get CRC to match
             If hidController.READ_CRC_IMG_byMCU = hidController.READ_CRC_IMG_byPC Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
             Else
                 MsgBox(hidController.READ_CRC_IMG_byMCU + vbNewLine + hidController.READ_CRC_IMG_byPC)
                 ErrorRecord = "Picture CRC matching error.(" + hidController.READ_CRC_IMG_byMCU + "/" + hidController.READ_CRC_IMG_byPC + ")"
@@ -150,7 +150,7 @@ Public Class UpdateFormProgress
             End If
             '' Update Step 6
             If hidController.Update_FW_1_ERASE(0) = True Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
             Else
                 ErrorRecord = "Firmware flash erase error."
                 Exit Sub
@@ -158,7 +158,7 @@ Public Class UpdateFormProgress
 
             '' Update Step 7
             If (hidController.Update_FW_2_WRITE_FW_INFO(0, BinaryDataFW.Length - StartAddress, tempFW_Name)) Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
             Else
                 ErrorRecord = "Firmware info write error."
                 Exit Sub
@@ -168,22 +168,22 @@ Public Class UpdateFormProgress
             remainBytesNum = BinaryDataFW.Length - StartAddress
             BLOCK_SIZE = FW_BLOCK_SIZE
 
-            Dim dataBLOCKarray2(BLOCK_SIZE - 1) As Byte
+            Dim dataBLOCKarray_FW(BLOCK_SIZE - 1) As Byte
             For seqNo As Integer = 0 To totalPacketNum_FW - 1
                 If remainBytesNum >= BLOCK_SIZE Then
                     remainBytesNum = remainBytesNum - BLOCK_SIZE
-                    System.Array.Copy(BinaryDataFW, StartAddress + seqNo * BLOCK_SIZE, dataBLOCKarray2, 0, BLOCK_SIZE)
+                    System.Array.Copy(BinaryDataFW, StartAddress + seqNo * BLOCK_SIZE, dataBLOCKarray_FW, 0, BLOCK_SIZE)
                 ElseIf remainBytesNum = modPacketNum_FW Then
-                    System.Array.Copy(BinaryDataFW, StartAddress + seqNo * BLOCK_SIZE, dataBLOCKarray2, 0, modPacketNum_FW)
+                    System.Array.Copy(BinaryDataFW, StartAddress + seqNo * BLOCK_SIZE, dataBLOCKarray_FW, 0, modPacketNum_FW)
                     For i = 0 To (FW_BLOCK_SIZE - modPacketNum_FW - 1)
-                        dataBLOCKarray2(modPacketNum_FW + i) = &HFF
+                        dataBLOCKarray_FW(modPacketNum_FW + i) = &HFF
                     Next
                 End If
 
 
-                If hidController.Update_FW_3_PROGRAM(0, seqNo, dataBLOCKarray2) = True Then
+                If hidController.Update_FW_3_PROGRAM(0, seqNo, dataBLOCKarray_FW) = True Then
                     currenttick += 1
-                    bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                    bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
                 Else
                     ErrorRecord = "Firmware block program error : " + CStr(seqNo)
                     Exit Sub
@@ -192,7 +192,7 @@ Public Class UpdateFormProgress
 
             '' Update Step 9
             If hidController.Update_FW_4_GET_FW_CRC(0) = True Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
             Else
                 ErrorRecord = "Firmware read CRC error."
                 Exit Sub
@@ -201,7 +201,7 @@ Public Class UpdateFormProgress
             hidController.GetCRC16(BinaryDataFW, StartAddress, "FW")
             ''Update Step 10-- Send and get CRC to match
             If hidController.READ_CRC_FW_byMCU = hidController.READ_CRC_FW_byPC Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
             Else
                 ErrorRecord = "Firmware CRC matching error."
                 Exit Sub
@@ -209,27 +209,27 @@ Public Class UpdateFormProgress
 
             '' Update Step 11
             If hidController.Update_FW_5_SIGN_FLASH(0) = True Then
-                bgw.ReportProgress(0, CStr(currenttick.ToString + "/" + totaltick.ToString))
+                bgw.ReportProgress(0, currenttick.ToString + "/" + totaltick.ToString)
             Else
                 ErrorRecord = "Firmware flash sign error."
                 Exit Sub
             End If
 
             '' MCU REBOOT
-            Dim sw100 As New Stopwatch
-            sw100.Restart()
+            Dim swReboot As New Stopwatch
+            swReboot.Restart()
             While hidController.CheckIfPresentAndGetUSBDevicePath() = True
-                If sw100.ElapsedMilliseconds >= 10000 Then
+                If swReboot.ElapsedMilliseconds >= 10000 Then
                     ErrorRecord = "Firmware update is ok, but fail to reboot."
                     Exit Sub
                 End If
                 Thread.Sleep(20)
             End While
-            sw100.Restart()
+            swReboot.Restart()
             While True
-                If sw100.ElapsedMilliseconds < 10000 Then
+                If swReboot.ElapsedMilliseconds < 10000 Then
                     If hidController.CheckIfPresentAndGetUSBDevicePath() = True Then
-                        sw100.Stop()
+                        swReboot.Stop()
                         Exit While
                     End If
                 Else
